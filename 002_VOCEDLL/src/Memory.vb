@@ -30,7 +30,7 @@ Public Structure StringPtrAnsi
     End Sub
 
     Public Overrides Function ToString() As String
-        Return Marshal.PtrToStringUni(szString)
+        Return Marshal.PtrToStringAnsi(szString)
     End Function
 
     Public Sub Free()

@@ -1047,17 +1047,22 @@ Public Class Parameter
                                         Me.IniLicence = valore
                                         Me.type_licence = tip
                                         Me.m_licenced = True
+                                        Me.m_lictmp = True
                                     End If
                                 Case TypeLicence.Light
                                     If Not (Me.type_licence = TypeLicence.Full) Then
                                         Me.IniLicence = valore
                                         Me.type_licence = tip
                                         Me.m_licenced = True
+                                        Me.m_liclight = True
+                                        Me.m_lictmp = False
                                     End If
                                 Case TypeLicence.Full
                                     Me.IniLicence = valore
                                     Me.type_licence = tip
                                     Me.m_licenced = True
+                                    Me.m_liclight = False
+                                    Me.m_lictmp = False
                             End Select
                         End If
                         ' These prefix tests are separate Ifs, not a chain, so every Case Else key

@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 Public Class Licence
     Dim m_sn As New SerialNumber
     Public Function CheckLicence(ByVal licence As String) As Boolean
-        Return (m_sn.chkSerialNumber(licence) <> 0)
+        Return (m_sn.chkSerialNumber(licence) <> Parameter.TypeLicence.None)
     End Function
     Public Function getMachineId(ByVal mhwnd As IntPtr) As String
         Return m_sn.CreateMachineID(mhwnd)
@@ -59,7 +59,7 @@ Friend Class SerialNumber
         Dim vs As String = "                    "
         Dim psbuf As StringPtrAnsi = VoceUtility.StrToPtr(vs)
         GetMachineId(mhwnd, psbuf)
-        Return vs
+        Return psbuf.ToString()
     End Function
 
 End Class

@@ -72,6 +72,15 @@ Public Class m_TTS
             Return False
         End If
     End Function
+    ''' <summary>
+    ''' Called by the Engine when the speech engine reports the end of a sentence.
+    ''' </summary>
+    Friend Sub SpeakEnded()
+        m_isspeaking = False
+        Dim processed As Boolean
+        RaiseEvent TTSStopped(processed)
+        If processed = False Then SpeakNext()
+    End Sub
     Public Function Initialize(ByVal TLW As String) As VoceError
         Dim StrPtr As New StringPtr(TLW)
 

@@ -872,6 +872,7 @@ Public Class m_ASR           ' 'declares method to start the asr
             End Set
         End Property
         Public Function setConfidenceBonus(ByVal checkString As String, ByVal bonus As Integer) As VoceError
+            Return SetBonus(VoceUtility.StrToPtr(checkString), bonus)
         End Function
     End Class
 
@@ -959,7 +960,7 @@ Public Class m_ASR           ' 'declares method to start the asr
             m_par = m_para
         End Sub
 
-        Friend Function endTraining() As VoceError
+        Public Function endTraining() As VoceError
             Dim risTrain As VoceError
             Dim s As String
             If m_started Then
@@ -1007,7 +1008,7 @@ Public Class m_ASR           ' 'declares method to start the asr
             VoceUtility.addtolog(s, LogType.LogData)
         End Function
 
-        Friend Function TrainingStart(ByVal NumOfIteration As Integer, ByVal StartingSpa As String, ByVal EndingSpa As String, ByVal Grammar As String, ByVal STwords() As String) As VoceError
+        Public Function TrainingStart(ByVal NumOfIteration As Integer, ByVal StartingSpa As String, ByVal EndingSpa As String, ByVal Grammar As String, ByVal STwords() As String) As VoceError
             Dim i As Integer
             Dim risChange As VoceError
             Dim s As String
@@ -1069,7 +1070,7 @@ Public Class m_ASR           ' 'declares method to start the asr
 
         End Function
 
-        Friend Function TrainingStartBNF(ByVal NumOfIteration As Integer, ByVal StartingName As String, ByVal Endingname As String, ByVal bnf_name As String, ByVal STwords() As String) As VoceError
+        Public Function TrainingStartBNF(ByVal NumOfIteration As Integer, ByVal StartingName As String, ByVal Endingname As String, ByVal bnf_name As String, ByVal STwords() As String) As VoceError
             Dim i As Integer
             Dim risChange As VoceError
             Dim s As String
@@ -1192,10 +1193,10 @@ Public Class m_ASR           ' 'declares method to start the asr
 
     Public Property MicVolume() As Integer
         Get
-
+            Return GetVolumeMic(m_hwnd)
         End Get
         Set(ByVal Value As Integer)
-
+            SetVolumeMic(m_hwnd, Value)
         End Set
     End Property
 
