@@ -514,7 +514,7 @@ Public Class m_ASR           ' 'declares method to start the asr
                 Dim ruleString As String = newrule + " - Change Rule from Regex"
                 VoceUtility.addtolog(ruleString, LogType.LogData)
                 m_actualregex = ""
-                risChange = ChangeRuleRAW(regexname, False)
+                risChange = ChangeRuleRAW(newrule, False)
                 m_actualrule = newrule
             Else
                 m_actualrule = m_par.StartingRule
