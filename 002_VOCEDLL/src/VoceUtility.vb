@@ -189,7 +189,7 @@ Public Class VoceUtility
         Dim filea As String = fileName
         Dim strArray() As String
         Dim c As Char = "\"c
-        strArray = filea.Split(c)
+        strArray = filea.Split(c, IO.Path.DirectorySeparatorChar)
         Return Engine.VocePath + "\" + strArray(strArray.GetUpperBound(0)).Replace("file:///", "")
     End Function
     ''' <summary>

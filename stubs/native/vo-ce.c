@@ -2,7 +2,7 @@
    recording, licence, FTP). It speaks and recognises nothing: every call appends one line to the
    trace (VOCE_TRACE, else standard error), its name and its text arguments, tab-separated, with
    paths turned from \ to /. A sentence lasts a short time on its own thread; its end, and the stop
-   of a started recognition, are posted to the window as the engine's messages. Saved profiles,
+   of the recognition, are posted to the window as the engine's messages. Saved profiles,
    dictionaries and recordings are blank placeholder files. The licence check always refuses.
    FTP transfers are real, through libcurl. */
 #define _GNU_SOURCE
@@ -167,16 +167,15 @@ static void *report_stop(void *hwnd)
     return NULL;
 }
 
-/* A started recognition ends on its own thread, which then reports the stop. */
+/* The recognition ends on its own thread, which then reports the stop, also when none was started. */
 int StopASR(intptr_t hwnd)
 {
     pthread_t th;
     trace("StopASR");
     pthread_mutex_lock(&lock);
-    int started = asr_started;
     asr_started = 0;
     pthread_mutex_unlock(&lock);
-    if (started && pthread_create(&th, NULL, report_stop, (void *)hwnd) == 0) pthread_detach(th);
+    if (pthread_create(&th, NULL, report_stop, (void *)hwnd) == 0) pthread_detach(th);
     return 0;
 }
 
