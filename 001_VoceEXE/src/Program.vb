@@ -22,5 +22,7 @@ Module Program
         Console.WriteLine("Recognition uninitialized: " & motore.ASR.UnInitialize().ToString)
         motore.TTS.destroy()
         Console.WriteLine("Speech uninitialized")
+        ' Ends the process with the performance log's thread, which the library keeps running.
+        Environment.Exit(0)
     End Sub
 End Module
