@@ -6,7 +6,7 @@ Imports System.IO
 ''' </summary>
 Public Class Engine
     ''' <summary>
-    ''' Posted by the speech engine when a sentence ends and when a started recognition stops.
+    ''' Posted by the speech engine when a sentence ends and when the recognition stops.
     ''' </summary>
     Public Const WM_TTS_END As Integer = &H401
     Public Const WM_ASR_STOPPED As Integer = &H402
