@@ -37,6 +37,22 @@ Friend Module Aiuto
     End Function
 
     ''' <summary>
+    ''' The address of the first network interface that is not loopback, as /sys/class/net lists them.
+    ''' </summary>
+    Public Function MacDiQuestaMacchina() As String
+        Dim scheda As String = (From d In Directory.GetDirectories("/sys/class/net") Order By Path.GetFileName(d) Where File.ReadAllText(d & "/type").Trim() <> "772").First()
+        Return File.ReadAllText(scheda & "/address").Trim().ToUpper().Replace(":", "-")
+    End Function
+
+    Public Function PortaLibera() As Integer
+        Dim libera As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        libera.Start()
+        Dim porta As Integer = CType(libera.LocalEndpoint, Net.IPEndPoint).Port
+        libera.Stop()
+        Return porta
+    End Function
+
+    ''' <summary>
     ''' Writes a settings file (CRLF line ends) and loads it as the program does.
     ''' </summary>
     Public Function Carica(ByVal ParamArray righe() As String) As VoceError

@@ -18,8 +18,7 @@ Public Class AvvioTests
         Dim uscita As String = programma.StandardOutput.ReadToEnd()
         Assert.True(programma.WaitForExit(30000))
 
-        Dim primaScheda As String = (From d In Directory.GetDirectories("/sys/class/net") Order By Path.GetFileName(d) Where File.ReadAllText(d & "/type").Trim() <> "772").First()
-        Dim mac As String = File.ReadAllText(primaScheda & "/address").Trim().ToUpper().Replace(":", "-")
+        Dim mac As String = MacDiQuestaMacchina()
         Assert.Contains("MAC address: " & mac, uscita)
         Assert.Contains(": AllOK", uscita.Split(ChrW(10))(1))
         Assert.Contains("Speech: AllOK", uscita)

@@ -37,8 +37,7 @@ Public Class DispositivoTests
 
     <Fact>
     Public Sub MacAddressDiParameterELaPrimaSchedaNonLoopback()
-        Dim primaScheda As String = (From d In Directory.GetDirectories("/sys/class/net") Order By Path.GetFileName(d) Where File.ReadAllText(d & "/type").Trim() <> "772").First()
-        Dim mac As String = File.ReadAllText(primaScheda & "/address").Trim().ToUpper().Replace(":", "-")
+        Dim mac As String = MacDiQuestaMacchina()
         Assert.Equal(mac, BitConverter.ToString(Motore().PAR.MacAddress()))
     End Sub
 

@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
@@ -13,10 +12,7 @@ Public Class ServerFtp
 
     Public Sub New()
         Directory.CreateDirectory(Cartella)
-        Dim libera As New TcpListener(IPAddress.Loopback, 0)
-        libera.Start()
-        Dim porta As Integer = CType(libera.LocalEndpoint, IPEndPoint).Port
-        libera.Stop()
+        Dim porta As Integer = PortaLibera()
         Indirizzo = "127.0.0.1:" & porta
         server = Process.Start("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & porta & " -d " & Cartella & " -w")
         Assert.True(Attendi(Function()

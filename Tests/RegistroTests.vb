@@ -1,4 +1,3 @@
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 
@@ -68,10 +67,7 @@ Public Class RegistroTests
         AddHandler finestra.getMessage, Sub(m As MyMessage)
                                             If m.msg = 1324 Then SyncLock avvisi : avvisi.Add(m.wparam) : End SyncLock
                                         End Sub
-        Dim libera As New TcpListener(IPAddress.Loopback, 0)
-        libera.Start()
-        Dim porta As Integer = CType(libera.LocalEndpoint, IPEndPoint).Port
-        libera.Stop()
+        Dim porta As Integer = PortaLibera()
         Carica("TCPLOG=5")
         VoceUtility.StartLogToSocket(finestra.hwnd.ToInt64(), porta, 10)
         Using cliente As New TcpClient("127.0.0.1", porta)
