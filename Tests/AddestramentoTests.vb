@@ -30,6 +30,21 @@ Public Class AddestramentoTests
     End Sub
 
     <Fact>
+    Public Sub DuranteLAddestramentoSuGrammaticaReinitializeUsaLaGrammatica()
+        Dim asr As m_ASR = Motore().ASR
+        Motore().PAR.FTPADDR = ""
+        File.WriteAllText(Engine.FlashPath & "\addestra.grm", "")
+        Assert.True(Attendi(Function() asr.ActionASRAfterEnd = ActASRAfterEnd.NoAction))
+        If asr.State Then asr.Stop_ASR()
+        Assert.True(Attendi(Function() Not asr.State))
+        Assert.Equal(VoceError.AllOK, asr.Train.TrainingStart(1, "", "utente.spa", "addestra.grm", {"uno"}))
+        Dim segno As Long = Aiuto.Segno()
+        Assert.Equal(VoceError.AllOK, asr.Reinitialize())
+        asr.Train.endTraining()
+        Assert.Contains(Traccia(segno), Function(r) r.StartsWith("InitASR" & vbTab) AndAlso r.Contains("/vo-ce/addestra.grm"))
+    End Sub
+
+    <Fact>
     Public Sub SenzaIlBnfNeFtpLAddestramentoNonParte()
         Dim asr As m_ASR = Motore().ASR
         Motore().PAR.FTPADDR = ""

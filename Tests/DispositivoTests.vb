@@ -32,7 +32,8 @@ Public Class DispositivoTests
         Platform.DisableSip()
         Assert.False(Platform.sip.Enabled)
         Platform.EnableSip()
-        Assert.False(Platform.sip.Enabled)
+        Assert.True(Platform.sip.Enabled)
+        Platform.DisableSip()
     End Sub
 
     <Fact>

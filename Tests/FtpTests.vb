@@ -84,6 +84,22 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub LAddestramentoPrendeDalServerIlProfiloDiPartenza()
+        File.WriteAllText(Path.Combine(ftp.Cartella, "partenza.spa"), "profilo")
+        File.Delete(Engine.FlashPath & "\partenza.spa")
+        File.WriteAllText(Engine.FlashPath & "\addestra.bnf", "")
+        Dim asr As m_ASR = Motore().ASR
+        Motore().PAR.FTPADDR = ftp.Indirizzo
+        Try
+            Assert.Equal(VoceError.AllOK, asr.Train.TrainingStartBNF(1, "partenza", "arrivo", "addestra.bnf", {"uno"}))
+            Assert.Equal("profilo", File.ReadAllText(Engine.FlashPath & "\partenza.spa"))
+            Assert.Equal(VoceError.AllOK, asr.Train.endTraining())
+        Finally
+            Motore().PAR.FTPADDR = ""
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CopyAllFromIPSMCopiaTuttoTranneGrmSpaEWav()
         For Each nome As String In {"copia.txt", "copia.grm", "copia.SPA", "copia.wav"}
             File.WriteAllText(Engine.FlashPath & "\" & nome, nome)

@@ -61,6 +61,23 @@ Public Class RegistroTests
     End Sub
 
     <Fact>
+    Public Sub IlRegistroPrestazioniRiavviatoCampionaDaUnSoloThread()
+        Dim finestra As New MsgEngine
+        Dim threads As New HashSet(Of Integer)
+        AddHandler finestra.getMessage, Sub(m As MyMessage)
+                                            SyncLock threads : threads.Add(Threading.Thread.CurrentThread.ManagedThreadId) : End SyncLock
+                                        End Sub
+        LogPerf.StartLog(200, finestra.hwnd.ToInt64(), 6)
+        Assert.True(Attendi(Function() threads.Count > 0))
+        LogPerf.StopLog()
+        SyncLock threads : threads.Clear() : End SyncLock
+        LogPerf.StartLog(200, finestra.hwnd.ToInt64(), 6)
+        Threading.Thread.Sleep(1000)
+        LogPerf.StopLog()
+        Assert.Equal(1, threads.Count)
+    End Sub
+
+    <Fact>
     Public Sub IlRegistroTcpInviaIRecordAlClienteEAvvisaLaFinestra()
         Dim finestra As New MsgEngine
         Dim avvisi As New List(Of Long)
@@ -68,6 +85,7 @@ Public Class RegistroTests
                                             If m.msg = 1324 Then SyncLock avvisi : avvisi.Add(m.wparam) : End SyncLock
                                         End Sub
         Dim porta As Integer = PortaLibera()
+        Call New ListnerVoceLog(finestra.hwnd, porta, Nothing, 10).sendToLog("nessun cliente")
         Carica("TCPLOG=5")
         VoceUtility.StartLogToSocket(finestra.hwnd.ToInt64(), porta, 10)
         Using cliente As New TcpClient("127.0.0.1", porta)

@@ -320,19 +320,19 @@ Public Class ListnerVoceLog
 
     End Sub
     ''' <summary>
-    ''' Needs a client to have connected first: VoceClient is Nothing until the first accept.
+    ''' Sends nothing until a client has connected: VoceClient is Nothing until the first accept.
     ''' The two-byte array sends only its first byte.
     ''' </summary>
     Public Sub sendToLog(ByVal b As Byte)
         Dim b_array(1) As Byte
         b_array(0) = b
-        VoceClient.SendDatiToClient(b_array, 1)
+        If Not VoceClient Is Nothing Then VoceClient.SendDatiToClient(b_array, 1)
     End Sub
 
     Public Sub sendToLog(ByVal b() As Byte, ByVal lenArray As Integer)
-        VoceClient.SendDatiToClient(b, lenArray)
+        If Not VoceClient Is Nothing Then VoceClient.SendDatiToClient(b, lenArray)
     End Sub
     Public Sub sendToLog(ByVal dati As String)
-        VoceClient.SendDatiToClient(dati)
+        If Not VoceClient Is Nothing Then VoceClient.SendDatiToClient(dati)
     End Sub
 End Class

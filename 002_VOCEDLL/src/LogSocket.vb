@@ -52,6 +52,7 @@ Friend Class LogSocket
          ByVal m_Timer As MyTimer _
     )
         Me.ClientSocket = ClientSocket
+        Me.m_timeoutTimer = m_Timer
 
         Me._SocketChiusa = TerminaleDisconnesso
         Me._SocketDatiRicevuti = DatiRicevuti
@@ -137,6 +138,15 @@ Friend Class LogSocket
 
     Private Sub OnClientReceive(ByVal Ar As IAsyncResult)
         Try
+            ' Nothing received means the peer has closed the connection.
+            Dim ricevuti As Integer = ClientSocket.EndReceive(Ar)
+            If ricevuti <= 0 Then
+                Dispose()
+                Exit Sub
+            End If
+            If Not Me._SocketDatiRicevuti Is Nothing Then
+                Me._SocketDatiRicevuti.Invoke(Me, New DatiRicevutiEventArgs(Buffer, 0, ricevuti))
+            End If
             ClientSocket.BeginReceive(Buffer, 0, Buffer.Length, 0, New AsyncCallback(AddressOf Me.OnClientReceive), ClientSocket)
         Catch e As Exception
             Dispose()

@@ -114,9 +114,9 @@ Public Class Parameter
     ''' <summary>
     ''' Built once and cached. For two commands "a" and "b" the result is "|\Aa\z|\Ab\z": the
     ''' leading bar is kept and only the trailing one is removed. If every command is empty, the
-    ''' result is "" and it is rebuilt on each call. Once it is non-empty it is never rebuilt, so
-    ''' commands changed by a later INI load do not show up. Phrases are inserted without escaping,
-    ''' so regex metacharacters in them act as pattern syntax.
+    ''' result is "" and it is rebuilt on each call. initStructureForINI empties it, so it is rebuilt
+    ''' from the commands of the next INI load. Phrases are inserted without escaping, so regex
+    ''' metacharacters in them act as pattern syntax.
     ''' </summary>
     Public ReadOnly Property ListRegexSpecial() As String
         Get
@@ -689,9 +689,8 @@ Public Class Parameter
                         Me.RunAsrAtStartup = cbol(valore)
                     Case "RDP"
                         Me.Rdp = cbol(valore)
-                    ' Keys that are spoken commands also go into ElencoSpecial. Neither this
-                    ' method nor initStructureForINI ever clears that list, so reading the same
-                    ' file again adds the same entries a second time.
+                    ' Keys that are spoken commands also go into ElencoSpecial, which
+                    ' initStructureForINI clears before each load.
                     Case "RESTARTTSWORD"
                         Me.RestartTTSWord = valore
                         Me.ElencoSpecial.Add(valore)
@@ -1186,9 +1185,9 @@ Public Class Parameter
     End Function
 
     ''' <summary>
-    ''' Prepares the collections for a fresh load. Remapping and the regex and DLL lists are reused
-    ''' and cleared rather than replaced, so references held elsewhere keep seeing the current
-    ''' content. Myanswer and myRegexTTS are always new objects.
+    ''' Prepares the collections for a fresh load. Remapping, ElencoSpecial and the regex and DLL
+    ''' lists are reused and cleared rather than replaced, so references held elsewhere keep seeing
+    ''' the current content. Myanswer and myRegexTTS are always new objects.
     ''' </summary>
     Public Sub initStructureForINI()
         Myanswer = New Answers
@@ -1200,6 +1199,8 @@ Public Class Parameter
         End If
         myRegexTTS = New RegexTTS_list
         myRegexTTS.Clear()
+        ElencoSpecial.Clear()
+        _mlistregexspecial = ""
         ' DeviceDLLList and CustomDllList are created only together with RegularyExpressions, so
         ' all three must be Nothing or all set.
         If RegularyExpressions Is Nothing Then
@@ -1231,7 +1232,8 @@ Public Class Parameter
                 Dim subvalore As String = ""
 
                 Dim sziPSM As String = ""
-                Dim fle As New StreamReader(iniFile, Encoding.UTF7)
+                ' ISO-8859-1: each byte is the character of the same code, so "+" stays a plus sign.
+                Dim fle As New StreamReader(iniFile, Encoding.GetEncoding(28591))
                 DatoLetto = fle.ReadToEnd
                 ' vbCrLf is a String, but Split takes characters, so only the carriage return is
                 ' used as the separator. The line feed left at the start of each following line is

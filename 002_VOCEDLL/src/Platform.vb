@@ -21,12 +21,13 @@ Public Class Platform
      End Sub
 
      ''' <summary>
-     ''' After this, EnableSip acts on the disposed panel and any exception is swallowed.
+     ''' The disposed panel is replaced by a new one, so EnableSip can show it again.
      ''' </summary>
      Public Shared Sub DisableSip()
          Try
              sip.Enabled = False
              sip.Dispose()
+             sip = New InputPanel
          Catch ex As Exception
          End Try
      End Sub

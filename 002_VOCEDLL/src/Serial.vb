@@ -223,6 +223,7 @@ Public Class Log
     Public Sub SendToSocket(ByVal m_voceLogListener As ListnerVoceLog, ByVal valo As Integer, ByVal buf() As Byte, ByVal lenbuf As Long)
 
         Dim val As Byte = CType(valo, Byte)
+        Dim st As String
         Try
             If m_voceLogListener.IsClientConnected Then
                 m_voceLogListener.sendToLog(val)
@@ -246,9 +247,11 @@ Public Class Log
         Dim counter As Integer = mlogs.Count
         Dim ld As LogData = Nothing
         Dim bw As System.IO.BinaryWriter = Nothing
+        Dim preso As Boolean = False
         Try
             ' A zero timeout means a second writer returns at once instead of waiting.
-            If Not mut.WaitOne(0, False) Then
+            preso = mut.WaitOne(0, False)
+            If Not preso Then
                 Exit Try
             End If
             Dim newfile As Boolean = False
@@ -330,7 +333,7 @@ Public Class Log
                 fs.Close()
             End If
             ThreadStarted = False
-            mut.ReleaseMutex()
+            If preso Then mut.ReleaseMutex()
         End Try
     End Sub
 

@@ -6,8 +6,8 @@ imports Microsoft.WindowsCE.Forms
 
 ''' <summary>
 ''' Polls memory and CPU on a background thread and posts each sample to the window given to
-''' StartLog. All state is shared, so a second StartLog starts another thread over the same
-''' fields.
+''' StartLog. All state is shared, so a thread that a later StartLog has replaced ends at its next
+''' pass.
 ''' </summary>
 Friend Class LogPerf
 	Private Shared ThreadTime As Long
@@ -15,6 +15,7 @@ Friend Class LogPerf
 	Private Shared LogTYpe As Integer = 6
 	Private Shared Phis As Long
 	Private Shared virtu As Long
+	Private Shared Corrente As Thread
 	''' <summary>
 	''' time is both the sleep between samples in milliseconds and the period getTiming divides
 	''' by, so the CPU figures assume samples really are that far apart.
@@ -27,6 +28,7 @@ Friend Class LogPerf
 		LogTYpe = log
            Dim newth As Thread
            newth = New Thread(AddressOf TH)
+		Corrente = newth
 		newth.Start()
 		
 	End Sub
@@ -43,7 +45,7 @@ Friend Class LogPerf
 		Dim Timing2 As Long
 		' CPU usage
 		
-		Do While ThreadTime > 0
+		Do While ThreadTime > 0 AndAlso Thread.CurrentThread Is Corrente
 			
 			' Memory Usage
 			PerformanceLog.AvailableMemory(Phis, virtu)

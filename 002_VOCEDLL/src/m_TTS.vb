@@ -68,6 +68,7 @@ Public Class m_TTS
             End If
 
             SpeakUp(s.str, s.echo)
+            Return True
         Else
             Return False
         End If
@@ -187,7 +188,9 @@ Public Class m_TTS
         ' play and SpeakUp speaks instead of queueing.
         m_spkaccodati.Clear()
         m_isspeaking = False
-        Debug.WriteLine(StopSpeaking(m_hwnd))
+        Dim risStop As VoceError = StopSpeaking(m_hwnd)
+        Debug.WriteLine(risStop)
+        Return risStop
     End Function
     Private Function ParsePhrase(ByVal str As String) As String
         Dim phrase As String = ""

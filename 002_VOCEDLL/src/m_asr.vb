@@ -782,7 +782,9 @@ Public Class m_ASR           ' 'declares method to start the asr
         If GetASRState(m_hwnd) = 0 Then
             UninitASR(m_hwnd)
             If m_usebnf Or Me.Train.isTraining Then
-                If Me.Train.isTraining Then
+                If Me.Train.isTraining AndAlso Me.Train.bnfname = "" Then
+                    Reinitialize = InitializeRAW(m_par.DatFile, Engine.FlashPath + "\" + Me.Train.m_grammar, m_actualspa, m_actualrule, m_maxword)
+                ElseIf Me.Train.isTraining Then
                     Reinitialize = InitializeRAW(m_par.DatFile, Engine.FlashPath + "\" + Me.Train.bnfname, m_actualdct, m_actualspa, m_actualrule, m_maxword)
                 Else
                     Reinitialize = InitializeRAW(m_par.DatFile, m_actualbnf, m_actualdct, m_actualspa, m_actualrule, m_maxword)
@@ -920,7 +922,7 @@ Public Class m_ASR           ' 'declares method to start the asr
         Private m_startingspa As String
         Private m_finalspa As String
         Private m_finaldct As String
-        Private m_grammar As String
+        Friend m_grammar As String
         Private myasr As m_ASR
         Private m_lastword As String
         Private m_started As Boolean = False
@@ -1022,6 +1024,8 @@ Public Class m_ASR           ' 'declares method to start the asr
             m_word = -1
             m_loop = NumOfIteration
             m_finalspa = EndingSpa
+            m_grammar = Grammar
+            bnfname = ""
             risChange = VoceError.AllOK
             Dim file_exists As Boolean
             Dim rGrammar As String
@@ -1091,7 +1095,7 @@ Public Class m_ASR           ' 'declares method to start the asr
             If StartingName <> "" Then
 
                 completed_SPa_path = VoceUtility.GetIpsmNew + "\" + StartingName & ".spa"
-                VoceUtility.GetFtpFile(completed_SPa_path, StartingName, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD)
+                VoceUtility.GetFtpFile(completed_SPa_path, StartingName & ".spa", m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD)
                 file_exists = File.Exists(completed_SPa_path)
                 If file_exists Then
                     risChange = VoceError.AllOK
