@@ -12,7 +12,7 @@ imports Microsoft.WindowsCE.Forms
 Friend Class LogPerf
 	Private Shared ThreadTime As Long
 	Private Shared mHwnd As Long
-	Private Shared LogTYpe As Integer = 6
+	Private Shared LogDetail As Integer = 6
 	Private Shared Phis As Long
 	Private Shared virtu As Long
 	Private Shared Corrente As Thread
@@ -25,7 +25,7 @@ Friend Class LogPerf
 		mHwnd = hwnd
 		ThreadTime = time
 		PerformanceLog.mytimer = time
-		LogTYpe = log
+		LogDetail = log
            Dim newth As Thread
            newth = New Thread(AddressOf TH)
 		Corrente = newth
@@ -42,7 +42,6 @@ Friend Class LogPerf
 	Public Shared Sub TH()
 		
 		Dim timing As Integer
-		Dim Timing2 As Long
 		' CPU usage
 		
 		Do While ThreadTime > 0 AndAlso Thread.CurrentThread Is Corrente
@@ -54,21 +53,18 @@ Friend Class LogPerf
 			virtu = System.Math.Round(virtu / 1000)
 			
 			' Send Message
-			If LogTYpe = 6 Then
+			If LogDetail = 6 Then
 				
 				timing = PerformanceLog.getTiming(False)
 				
 				' The message number carries the CPU total: 25% posts 7026, the first sample
 				' (0) posts 7001, and an out-of-range total (-1) posts 7000.
-				Timing2 = 7001 + timing
-				
-				MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(CType(mHwnd, IntPtr), Timing2, Phis, virtu))
+				MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(CType(mHwnd, IntPtr), 7001 + timing, Phis, virtu))
 			Else
 				' The per-process text is kept here for the host to read; message 7200 carries
 				' only the memory figures.
 				LastMemLog = PerformanceLog.getTiming(True)
-				Timing2 = 7200
-				MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(CType(mHwnd, IntPtr), Timing2, Phis, virtu))
+				MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(CType(mHwnd, IntPtr), 7200, Phis, virtu))
 			End If
 			
 			' ThreadTime is re-read each pass so StopLog ends the loop; zero or less stops it.
@@ -181,7 +177,7 @@ Friend Class PerformanceLog
                SUKA = 0
                SUUA = 0
 
-               Dim rett As Boolean = If(GetThreadTimes(CType(CType(thList(idx), ThreadEntry).ThreadID, System.UInt32), SUTA, SULA, SUKA, SUUA) = True, 1, 0)
+               Dim rett As Boolean = GetThreadTimes(CType(thList(idx), ThreadEntry).ThreadID, SUTA, SULA, SUKA, SUUA)
 
                If rett Then timesum = timesum + SUKA + SUUA
 
@@ -211,14 +207,14 @@ Friend Class PerformanceLog
 
            ' find  current  permission
 
-           currentPermission = [GetCurrentPermissions]()
+           currentPermission = GetCurrentPermissions()
 
            adminFlag = False
 
            ' get admin permission
            ' Testet weder mit Pocket PC 2003 noch mit Wizz5 bzw. Smartphone 2003
            SetProcPermissions(&HFFFFFFFFUI)
-           Newpermission = [GetCurrentPermissions]()
+           Newpermission = GetCurrentPermissions()
 
 
            ThTimes = ProcessEntry.GetProcess
@@ -257,7 +253,7 @@ Friend Class PerformanceLog
            CPU = 0
            For idx = 0 To processList.Count - 1
                Dim liLocalValue As Long
-               liLocalValue = Getcpu(ThreadEntry.GetThreads(CType(CType(processList(idx), ProcessEntry).ProcessID(), System.UInt32)))
+               liLocalValue = Getcpu(ThreadEntry.GetThreads(CType(processList(idx), ProcessEntry).ProcessID()))
 
                Dim liDelta As Long
 
@@ -268,8 +264,8 @@ Friend Class PerformanceLog
 
                ' Delta is 100-ns units over mytimer ms, so /100/mytimer gives percent: 5,000,000
                ' units over 1000 ms is 50.
-               TotalCPU = TotalCPU + (liDelta / 100) / (mytimer)
-               CPU = (liDelta / 100) / (mytimer)
+               TotalCPU = TotalCPU + (liDelta / 100) / mytimer
+               CPU = (liDelta / 100) / mytimer
 
                If CPU > 0 Then StringCurrent = StringCurrent & CType(processList(idx), ProcessEntry).ExeFile & " (" & CPU.ToString & ") - "
            Next
@@ -292,7 +288,7 @@ Friend Class PerformanceLog
                Return 0
            Else
                ' A total outside 0–100 returns -1; verbose callers get the text either way.
-               If TotalCPU >= (0) And TotalCPU <= (100) Then
+               If TotalCPU >= 0 And TotalCPU <= 100 Then
                    If verbose Then Return StringCurrent
 
                    Return CInt(TotalCPU)
