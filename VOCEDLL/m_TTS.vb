@@ -59,14 +59,7 @@ Public Class m_TTS
         If m_spkaccodati.Count > 0 Then
             Dim DumStr As String = "DLL - TTS SpeakNext " & m_spkaccodati.Count.ToString
             addtolog(DumStr, LogType.LogData)
-            Dim s As Sentence
-            Dim obj As Object = m_spkaccodati.Dequeue
-            If obj Is Nothing Then
-                s = Nothing
-            Else
-                s = CType(obj, Sentence)
-            End If
-
+            Dim s As Sentence = CType(m_spkaccodati.Dequeue, Sentence)
             SpeakUp(s.str, s.echo)
             Return True
         Else
