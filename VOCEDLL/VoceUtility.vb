@@ -123,7 +123,6 @@ Public Class VoceUtility
     ''' reported success with no file on disk still gives False.
     ''' </summary>
     Public Shared Function GetFtpFile(ByRef Localfile As String, ByRef remotefile As String, ByVal ftpserver As String, ByVal ftpuser As String, ByVal ftppassword As String) As Boolean
-        Dim ret As Boolean
         Dim result As Integer
         result = getFTPFileBase(StrToPtr(Localfile), StrToPtr(remotefile), StrToPtr(ftpserver), StrToPtr(ftpuser), StrToPtr(ftppassword))
         If (result = 1) Then
@@ -131,8 +130,7 @@ Public Class VoceUtility
                 result = 0
             End If
         End If
-        ret = (result = 1)
-        Return ret
+        Return result = 1
     End Function
     ''' <summary>
     ''' A missing local file returns False without contacting the server; any nonzero native result
@@ -153,9 +151,7 @@ Public Class VoceUtility
     End Function
 
     Public Shared Function StrToPtr(ByVal myStr As String) As StringPtrAnsi
-        Dim anotherStringPtr As StringPtrAnsi
-        anotherStringPtr = New StringPtrAnsi(myStr)
-        Return anotherStringPtr
+        Return New StringPtrAnsi(myStr)
     End Function
     ''' <summary>
     ''' An empty value means not yet looked up; mGetIpsmNew always returns a path ending in
@@ -186,10 +182,7 @@ Public Class VoceUtility
         Return path + "\vo-ce"
     End Function
     Private Shared Function ChangeCopyPath(ByVal fileName As String) As String
-        Dim filea As String = fileName
-        Dim strArray() As String
-        Dim c As Char = "\"c
-        strArray = filea.Split(c, IO.Path.DirectorySeparatorChar)
+        Dim strArray() As String = fileName.Split("\"c, IO.Path.DirectorySeparatorChar)
         Return Engine.VocePath + "\" + strArray(strArray.GetUpperBound(0)).Replace("file:///", "")
     End Function
     ''' <summary>
@@ -211,9 +204,7 @@ Public Class VoceUtility
         End If
     End Sub
     Public Shared Function StrToPtrU(ByVal myStr As String) As StringPtr
-        Dim anotherStringPtr As StringPtr
-        anotherStringPtr = New StringPtr(myStr)
-        Return anotherStringPtr
+        Return New StringPtr(myStr)
     End Function
 
     Public Shared Function StrToByteArray(ByVal str As String) As Byte()
@@ -232,11 +223,9 @@ Public Class VoceUtility
         Dim lenbuf As Integer
         Dim flog As Boolean
         Dim tcplog As Boolean
-        Dim myfMemString As Boolean
         Dim cod As Integer
         tcplog = False
         flog = False
-        myfMemString = False
         If tipo = LogType.SocketDataServerToClient Then
             cod = 49
             If (LogToFile >= 3) Then
@@ -345,11 +334,9 @@ Public Class VoceUtility
     Public Shared Sub addtolog(ByVal buf() As Byte, ByVal lenbuf As Integer, Optional ByVal tipo As LogType = LogType.LogData)
         Dim flog As Boolean
         Dim tcplog As Boolean
-        Dim myfMemString As Boolean
         Dim cod As Integer
         flog = False
         tcplog = False
-        myfMemString = False
         If tipo = LogType.SocketDataServerToClient Then
             cod = 49
             If (LogToFile >= 3) Then
