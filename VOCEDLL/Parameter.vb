@@ -393,8 +393,7 @@ Public Class Parameter
                         PlaySoundPtr(Nothing, Nothing, 5)
                     End If
                     m_beepwav = Value
-                    Dim iPSMPo As String = VoceUtility.GetIpsmNew()
-                    m_beepwav = iPSMPo & "\" & m_beepwav
+                    m_beepwav = VoceUtility.GetIpsmNew() & "\" & m_beepwav
                     LoadWavFromDisk(m_beepwav)
                 Catch ex As Exception
 
@@ -426,13 +425,13 @@ Public Class Parameter
         ''' </summary>
         Private Sub LoadWavFromDisk(ByVal filename As String)
             Try
-                Dim memoryStream As Stream
-                Dim fileStream As New StreamReader(filename)
-                memoryStream = fileStream.BaseStream
-                ReDim ptrWave(memoryStream.Length)
-                memoryStream.Read(Me.ptrWave, 0, CInt(Fix(memoryStream.Length)))
-                memoryStream.Close()
-                fileStream.Close()
+                Dim wavStream As Stream
+                Dim reader As New StreamReader(filename)
+                wavStream = reader.BaseStream
+                ReDim ptrWave(wavStream.Length)
+                wavStream.Read(Me.ptrWave, 0, CInt(wavStream.Length))
+                wavStream.Close()
+                reader.Close()
             Catch ex As Exception
 
             End Try
@@ -1229,9 +1228,6 @@ Public Class Parameter
         Try
             If IO.File.Exists(iniFile) Then
                 Dim DatoLetto As String
-                Dim subvalore As String = ""
-
-                Dim sziPSM As String = ""
                 ' ISO-8859-1: each byte is the character of the same code, so "+" stays a plus sign.
                 Dim fle As New StreamReader(iniFile, Encoding.GetEncoding(28591))
                 DatoLetto = fle.ReadToEnd
