@@ -53,7 +53,7 @@ Public Class MsgEngine
             MyMsg.hwnd = msg.HWnd
             MyMsg.lparam = CType(msg.LParam, Int64)
             MyMsg.wparam = CType(msg.WParam, Int64)
-            MyMsg.msg = CType(msg.Msg, Int32)
+            MyMsg.msg = msg.Msg
             RaiseEvent getMessage(MyMsg)
         End If
     End Function

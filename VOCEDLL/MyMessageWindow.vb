@@ -8,9 +8,9 @@ Public Class MyMessageWindow
     ''' </summary>
     Public Shared Sub SendMessage(ByVal msg As MyMessage)
 
-        Dim cosa As Message
-        cosa = Message.Create(msg.hwnd, CType(msg.msg, Int32), CType(msg.wparam, IntPtr), CType(msg.lparam, IntPtr))
-        MessageWindow.SendMessage(cosa)
+        Dim messaggio As Message
+        messaggio = Message.Create(msg.hwnd, CType(msg.msg, Int32), CType(msg.wparam, IntPtr), CType(msg.lparam, IntPtr))
+        MessageWindow.SendMessage(messaggio)
     End Sub
 
     ''' <summary>
@@ -19,12 +19,12 @@ Public Class MyMessageWindow
     ''' </summary>
     Public Shared Function CreateMessage(ByVal hwnd As IntPtr, ByVal num As Long, ByVal wparam As Long, ByVal lparam As Long) As MyMessage
 
-        Dim cosa As New MyMessage
-        cosa.hwnd = hwnd
-        cosa.lparam = lparam
-        cosa.wparam = wparam
-        cosa.msg = num
-        Return cosa
+        Dim messaggio As New MyMessage
+        messaggio.hwnd = hwnd
+        messaggio.lparam = lparam
+        messaggio.wparam = wparam
+        messaggio.msg = num
+        Return messaggio
 
     End Function
 
