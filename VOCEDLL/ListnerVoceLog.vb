@@ -312,9 +312,7 @@ Public Class ListnerVoceLog
     ''' client.
     ''' </summary>
     Private Sub m_TimerCheck_Expired() Handles m_TimerCheck.Expired
-        Dim ok As Boolean = False
-        If Me.IsClientConnected Then ok = True
-        If ok = False Then
+        If Not Me.IsClientConnected Then
             Me.Dispose()
         End If
 

@@ -127,7 +127,7 @@ Friend Class LogSocket
             If ClientSocket.Connected = False Then Return False
             ' A socket that is readable within 1 microsecond but has no bytes available has
             ' been closed by the peer.
-            If True = ClientSocket.Poll(1, SelectMode.SelectRead) And ClientSocket.Available = 0 Then
+            If ClientSocket.Poll(1, SelectMode.SelectRead) And ClientSocket.Available = 0 Then
                 Return False
             End If
             Return True
