@@ -203,15 +203,13 @@ Public Class Log
     Dim mbuf As IntPtr
 
     Public Function returndate() As String
-        Dim rithand As String
         Dim tck As Integer = Environment.TickCount
         ' Only the last four digits of the tick count are kept, left-padded with zeros. For
         ' example, 1234567 gives "4567" and 42 gives "0042". With the 15-character date part, the
         ' stamp is 19 characters.
         tck = tck Mod 10000
         st = Right("0000" & Format(tck, ""), 4)
-        rithand = Format(Now, "MM-dd HH:mm:ss ") & st
-        Return rithand
+        Return Format(Now, "MM-dd HH:mm:ss ") & st
     End Function
     Dim st As String = ""
 
@@ -244,7 +242,6 @@ Public Class Log
         Dim fs As System.IO.FileStream = Nothing
         Dim timestap As String = ""
         Dim st As String = ""
-        Dim counter As Integer = mlogs.Count
         Dim ld As LogData = Nothing
         Dim bw As System.IO.BinaryWriter = Nothing
         Dim preso As Boolean = False
@@ -256,8 +253,6 @@ Public Class Log
             End If
             Dim newfile As Boolean = False
             Dim fi As New System.IO.FileInfo(Engine.LogFileName)
-
-            Static c As Integer = 0
 
             If fi.Exists Then
                 ' Above 2,000,000 bytes, the log is copied over any earlier ".old" file and then
