@@ -24,7 +24,7 @@ Public Class m_ASR           ' 'declares method to start the asr
 
     Public AnswerToCheck As CheckAnswer
     Public Location As LocationToConfirm    'instance for confirmation
-    Public BonusValue As New Integer
+    Public BonusValue As Integer
     Public BonusString As String = ""
 
     Public Adaptation As Boolean = True
@@ -362,7 +362,7 @@ Public Class m_ASR           ' 'declares method to start the asr
         InitializeRAW = InitASRBNF(m_hwnd, VoceUtility.StrToPtr(DatName), VoceUtility.StrToPtr(m_actualbnf), VoceUtility.StrToPtr(m_actualdct), VoceUtility.StrToPtr(m_actualspa), VoceUtility.StrToPtr(m_actualrule), m_maxword, jnt, m_par.PriorityValue, m_par.StopProfile)
     End Function
     Public Function Initialize() As VoceError      'initialize asr
-        Dim joinValue As VoceError
+        Dim risInit As VoceError
 
         m_actualgrm = Engine.FlashPath + "\" + m_par.GrmName
         If m_par.SpaName <> "" Then
@@ -389,23 +389,23 @@ Public Class m_ASR           ' 'declares method to start the asr
         m_usebnf = m_par.UseBNF
 
         If m_usebnf Then
-            joinValue = InitializeRAW(m_par.DatFile, m_actualbnf, m_actualdct, m_actualspa, m_actualrule, m_maxword)
+            risInit = InitializeRAW(m_par.DatFile, m_actualbnf, m_actualdct, m_actualspa, m_actualrule, m_maxword)
         Else
-            joinValue = InitializeRAW(m_par.DatFile, m_actualgrm, m_actualspa, m_actualrule, m_maxword)
+            risInit = InitializeRAW(m_par.DatFile, m_actualgrm, m_actualspa, m_actualrule, m_maxword)
         End If
 
-        Dim s As String = "DLL - Initialize " + joinValue.ToString
+        Dim s As String = "DLL - Initialize " + risInit.ToString
         VoceUtility.addtolog(s, LogType.LogData)
-        Initialize = joinValue
+        Initialize = risInit
     End Function
     Public Function UnInitialize() As VoceError      'uninitialize asr
         Dim s As String
-        Dim joinValue As VoceError
+        Dim risUninit As VoceError
 
-        joinValue = UninitASR(m_hwnd)
-        s = "DLL - UnInitialize " + joinValue.ToString
+        risUninit = UninitASR(m_hwnd)
+        s = "DLL - UnInitialize " + risUninit.ToString
         VoceUtility.addtolog(s, LogType.LogData)
-        UnInitialize = joinValue
+        UnInitialize = risUninit
 
     End Function
 
@@ -496,7 +496,7 @@ Public Class m_ASR           ' 'declares method to start the asr
         Dim doRegexChange As Boolean = False
         Dim doRuleChange As Boolean = False
         Dim newrule As String = ""
-        If (regexname Is Nothing) = False And regexname <> "" Then
+        If regexname IsNot Nothing And regexname <> "" Then
             Dim rgx As Regex = m_par.RegularyExpressions.Check(regexname)
             If rgx Is Nothing Then
                 newrule = regexname
@@ -577,7 +577,6 @@ Public Class m_ASR           ' 'declares method to start the asr
     Public Function ChangeGrammar(ByVal NewGrammar As String) As VoceError           'change grammar on asr
         Dim risChange As VoceError
         Dim s As String
-        Dim realgrmtmp As String
         Dim file_exists As Boolean
 
         Dim rgrammar As String
@@ -586,12 +585,11 @@ Public Class m_ASR           ' 'declares method to start the asr
         Else
             rgrammar = NewGrammar
         End If
-        realgrmtmp = NewGrammar
         file_exists = File.Exists(rgrammar)
 
         If Not file_exists Then
             If m_par.FTPADDR <> "" Then
-                file_exists = VoceUtility.GetFtpFile(rgrammar, realgrmtmp, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD)
+                file_exists = VoceUtility.GetFtpFile(rgrammar, NewGrammar, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD)
                 If file_exists Then
                     risChange = VoceError.AllOK
                 Else
@@ -631,7 +629,6 @@ Public Class m_ASR           ' 'declares method to start the asr
     Public Function ChangeBNF(ByVal NewBNF As String) As VoceError           'change bfn on asr
         Dim risChange As VoceError
         Dim s As String
-        Dim realbnftmp As String
         Dim file_exists As Boolean
         Dim rbnf As String
 
@@ -641,12 +638,11 @@ Public Class m_ASR           ' 'declares method to start the asr
             rbnf = NewBNF
         End If
 
-        realbnftmp = NewBNF
         file_exists = File.Exists(rbnf)
 
         If Not file_exists Then
             If m_par.FTPADDR <> "" Then
-                file_exists = VoceUtility.GetFtpFile(rbnf, realbnftmp, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD)
+                file_exists = VoceUtility.GetFtpFile(rbnf, NewBNF, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD)
                 If file_exists Then
                     risChange = VoceError.AllOK
                 Else
@@ -683,13 +679,11 @@ Public Class m_ASR           ' 'declares method to start the asr
         Return risChange
     End Function
     Public Function ChangeUserProfile(ByVal NewUserProfile As String) As VoceError      'change user profile on asr
-        Dim realspatmp As String
         Dim rspa As String
         Dim risChange As VoceError
         rspa = Engine.FlashPath + "\" + NewUserProfile
-        realspatmp = NewUserProfile
         If m_par.FTPADDR <> "" Then
-            If VoceUtility.GetFtpFile(rspa, realspatmp, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD) Then
+            If VoceUtility.GetFtpFile(rspa, NewUserProfile, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD) Then
                 risChange = VoceError.AllOK
             End If
         End If
@@ -727,10 +721,8 @@ Public Class m_ASR           ' 'declares method to start the asr
         Dim rdct As String
         Dim risChange As VoceError
         rdct = Engine.FlashPath + "\" + NewDictionary
-
-        Dim realdcttmp As String = NewDictionary
         If m_par.FTPADDR <> "" Then
-            If VoceUtility.GetFtpFile(rdct, realdcttmp, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD) Then
+            If VoceUtility.GetFtpFile(rdct, NewDictionary, m_par.FTPADDR, m_par.FTPUSR, m_par.FTPPWD) Then
                 risChange = VoceError.AllOK
             End If
         End If
