@@ -68,7 +68,7 @@ Public Class DispositivoTests
         Dim finestra As New MsgEngine
         Dim ricevuti As New List(Of MyMessage)
         AddHandler finestra.getMessage, Sub(messaggio As MyMessage) ricevuti.Add(messaggio)
-        MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(finestra.hwnd, &H400, 1, 2))
+        MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(finestra.hwnd, MsgWindow.WM_CUSTOMMSG, 1, 2))
         MyMessageWindow.SendMessage(MyMessageWindow.CreateMessage(finestra.hwnd, 2000, 5, 6))
         Dim m As MyMessage = Assert.Single(ricevuti)
         Assert.Equal({2000L, 5L, 6L}, {m.msg, m.wparam, m.lparam})
