@@ -165,21 +165,21 @@ Friend Class PerformanceLog
            Dim idx As Integer
            Dim timesum As Long = 0
 
-           Dim SUTA As Int64
-           Dim SULA As Int64
-           Dim SUKA As Int64
-           Dim SUUA As Int64
+           Dim creationTime As Int64
+           Dim exitTime As Int64
+           Dim kernelTime As Int64
+           Dim userTime As Int64
 
            For idx = 0 To thList.Count - 1
 
-               SUTA = 0
-               SULA = 0
-               SUKA = 0
-               SUUA = 0
+               creationTime = 0
+               exitTime = 0
+               kernelTime = 0
+               userTime = 0
 
-               Dim rett As Boolean = GetThreadTimes(CType(thList(idx), ThreadEntry).ThreadID, SUTA, SULA, SUKA, SUUA)
+               Dim rett As Boolean = GetThreadTimes(CType(thList(idx), ThreadEntry).ThreadID, creationTime, exitTime, kernelTime, userTime)
 
-               If rett Then timesum = timesum + SUKA + SUUA
+               If rett Then timesum = timesum + kernelTime + userTime
 
            Next
 
@@ -191,7 +191,7 @@ Friend Class PerformanceLog
            Dim currentPermission As UInt32
            Dim Newpermission As UInt32
 
-           Dim adminFlag As Boolean
+           Dim firstSample As Boolean
 
            ' get for once process
            Dim idx As Integer
@@ -199,7 +199,7 @@ Friend Class PerformanceLog
            Dim thidx As Integer
 
            Dim ExitflagProc As Boolean
-           Dim ThTimes As System.Collections.ArrayList
+           Dim snapshot As System.Collections.ArrayList
            Dim CPU As Double
            Dim TotalCPU As Double
            Dim StringCurrent As String
@@ -209,7 +209,7 @@ Friend Class PerformanceLog
 
            currentPermission = GetCurrentPermissions()
 
-           adminFlag = False
+           firstSample = False
 
            ' get admin permission
            ' Testet weder mit Pocket PC 2003 noch mit Wizz5 bzw. Smartphone 2003
@@ -217,11 +217,11 @@ Friend Class PerformanceLog
            Newpermission = GetCurrentPermissions()
 
 
-           ThTimes = ProcessEntry.GetProcess
+           snapshot = ProcessEntry.GetProcess
 
            Dim processCount As Integer = processList.Count
            ' An empty list means no previous sample to compare with, so this call reports 0.
-           If processCount = 0 Then adminFlag = True
+           If processCount = 0 Then firstSample = True
 
            ' pulisce
            For idx = 1 To processCount
@@ -230,9 +230,9 @@ Friend Class PerformanceLog
                ' ones are dropped.
                thidx = (processCount - idx)
                ExitflagProc = False
-               For idx2 = 1 To ThTimes.Count
-                   If CType(ThTimes(idx2 - 1), ProcessEntry).ProcessID() = CType(processList(thidx), ProcessEntry).ProcessID Then
-                       ThTimes.RemoveAt(idx2 - 1)
+               For idx2 = 1 To snapshot.Count
+                   If CType(snapshot(idx2 - 1), ProcessEntry).ProcessID() = CType(processList(thidx), ProcessEntry).ProcessID Then
+                       snapshot.RemoveAt(idx2 - 1)
                        ExitflagProc = True
                        Exit For
                    End If
@@ -244,8 +244,8 @@ Friend Class PerformanceLog
                End If
            Next
            ' What is left in the snapshot are new processes.
-           For idx = 1 To ThTimes.Count
-               processList.Add(ThTimes(idx - 1))
+           For idx = 1 To snapshot.Count
+               processList.Add(snapshot(idx - 1))
            Next
 
            StringCurrent = ""
@@ -284,7 +284,7 @@ Friend Class PerformanceLog
 
 
            ' The first call returns 0 even when verbose text was asked for.
-           If adminFlag Then
+           If firstSample Then
                Return 0
            Else
                ' A total outside 0–100 returns -1; verbose callers get the text either way.
