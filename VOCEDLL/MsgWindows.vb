@@ -25,14 +25,14 @@ End Class
 
 Public Class MsgEngine
      'Riferimento allla finestra
-     Dim MyEventHadler As MsgWindow
+     Dim MyWindow As MsgWindow
      
     'Descdrtittore 
     Public Event getMessage(ByVal messagge As MyMessage)
     
 
     Public Sub New()
-        MyEventHadler = New MsgWindow(Me)
+        MyWindow = New MsgWindow(Me)
     End Sub
      
      ''' <summary>
@@ -40,7 +40,7 @@ Public Class MsgEngine
      ''' </summary>
      Public ReadOnly Property hwnd() As IntPtr
           Get
-               Return MyEventHadler.Hwnd()
+               Return MyWindow.Hwnd()
           End Get
      End Property
     

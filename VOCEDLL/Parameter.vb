@@ -549,16 +549,16 @@ Public Class Parameter
             Return mPerfLogInterval
         End Get
         Set(ByVal Value As Long)
-            Dim lindLogDetail As Integer
+            Dim logDetail As Integer
             If mPerfLogInterval > 0 Then
                 PerformanceLog.mytimer = Value
             Else
                 If Value > 0 Then
                     ' A tie goes to logtofile. For example, logtofile 2 and TCPlog 3 give a detail
                     ' of 3.
-                    If Me.logtofile >= Me.TCPlog Then lindLogDetail = Me.logtofile
-                    If Me.TCPlog > Me.logtofile Then lindLogDetail = Me.TCPlog
-                    LogPerf.StartLog(Value, mHwnd, lindLogDetail)
+                    If Me.logtofile >= Me.TCPlog Then logDetail = Me.logtofile
+                    If Me.TCPlog > Me.logtofile Then logDetail = Me.TCPlog
+                    LogPerf.StartLog(Value, mHwnd, logDetail)
                 End If
             End If
             mPerfLogInterval = Value

@@ -353,13 +353,13 @@ Public Class m_ASR           ' 'declares method to start the asr
         If m_par.voceLH_CTX_PARAM_MAXNBEST <> 99999 Then
             SetASRParam(10, m_par.voceLH_CTX_PARAM_MAXNBEST)
         End If
-        Dim jnt As Integer
+        Dim backBuffer As Integer
         If m_par.EnableBackBuffer Then
-            jnt = 1
+            backBuffer = 1
         Else
-            jnt = 0
+            backBuffer = 0
         End If
-        InitializeRAW = InitASRBNF(m_hwnd, VoceUtility.StrToPtr(DatName), VoceUtility.StrToPtr(m_actualbnf), VoceUtility.StrToPtr(m_actualdct), VoceUtility.StrToPtr(m_actualspa), VoceUtility.StrToPtr(m_actualrule), m_maxword, jnt, m_par.PriorityValue, m_par.StopProfile)
+        InitializeRAW = InitASRBNF(m_hwnd, VoceUtility.StrToPtr(DatName), VoceUtility.StrToPtr(m_actualbnf), VoceUtility.StrToPtr(m_actualdct), VoceUtility.StrToPtr(m_actualspa), VoceUtility.StrToPtr(m_actualrule), m_maxword, backBuffer, m_par.PriorityValue, m_par.StopProfile)
     End Function
     Public Function Initialize() As VoceError      'initialize asr
         Dim risInit As VoceError
